@@ -416,7 +416,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
 
             ' Only a name-validation failure (-2) blocks the load. Proximity and spec failures
             ' still load.
-            If (retcnt > -2) Then      'load data if we at least have a valid part
+            If (retcnt <> -2) Then     'load data if we at least have a valid part
                 retcnt = ExportData(SampleArray, dcsDataArray, SampleArray(intSampleCnt).S_SequenceNumber, SampleArray(intSampleCnt).S_DateTime.ToString(), defHeader, LogFile, OriginalFileName, ConnString, SingleOutFile = 1)
                 ' A return of zero or less means nothing was inserted. Nominal loads are still
                 ' marked status 1.
