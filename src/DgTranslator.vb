@@ -156,7 +156,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
                                 ' time is kept.
                                 If fields(0).Length >= 16 Then
                                     'gather the date
-                                    strDTS = fields(0).Trim().Split(" "c, "\"c, ":"c)
+                                    strDTS = fields(0).Trim().Split(" "c, "/"c, "\"c, ":"c)
                                     file_DateTime = System.IO.File.GetLastWriteTime(_strOrigFileName)
                                     If (strDTS.Length >= 6) Then
                                         Try
