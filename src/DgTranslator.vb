@@ -112,7 +112,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
     DelimChar = ","
     encoding = System.Text.Encoding.UTF8
 
-    ' ISO-8859-1 reads the diameter sign Ø as one character, so the comparison at 201 can match.
+    ' ISO-8859-1 reads the diameter sign Ø as one character, so the diameter comparison below can match.
     encoding = System.Text.Encoding.GetEncoding("iso-8859-1")
 
     headerPresent = False
@@ -141,7 +141,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
                     End If
                 Else
                     ' The loop exits with strline holding the header row. If the file has no
-                    ' lines, strline is Nothing and the Split at 164 throws into the Catch.
+                    ' lines, strline is Nothing and the header Split below throws into the Catch.
                     If (strline.StartsWith(DevName)) Then
                         Exit While
                     Else
@@ -212,7 +212,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
                             meas_with_index_ptr.MeasDir = "TP"
                             meas_with_index_ptr.nom = 0.0
                         ElseIf (meas_with_index_ptr.MeasDir = "n") Then
-                            ' Vector rows take the full Element text again, so the cut at 188 does
+                            ' Vector rows take the full Element text again, so the name cut above does
                             ' not apply to them.
                             meas_with_index_ptr.MeasName = fields(colidx_elem).Trim()   'In the current version of GOM, all the vector information are in the Element column
                             meas_with_index_ptr.nom = 0.0
@@ -255,7 +255,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
         prev_nomname = ""
         ' Rows are grouped by name so the X, Y and Z nominals of one element can be gathered onto
         ' every row of that element. List.Sort is not stable, so rows with the same name may
-        ' change order here; the Index sort at 272 puts them back in file order.
+        ' change order here; the Index sort below puts them back in file order.
         SampleDataArray.Sort(Function(x, y) x.MeasName.CompareTo(y.MeasName))
         Dim direction As String
         Dim ptr1 As Integer
