@@ -108,7 +108,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
     Dim t As Integer
     Dim strDTS() As String
     Dim strCaptureDate As String
-    Dim intdt As DateTime
+    Dim dtCaptureDate As DateTime
     DelimChar = ","
     encoding = System.Text.Encoding.UTF8
 
@@ -133,9 +133,9 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
                         ' The 17-character check admits only two-digit fields: five pairs, five
                         ' underscores and AM/PM.
                         If (strCaptureDate.Length = 17) Then
-                            If (DateTime.TryParseExact(strCaptureDate, "MM_dd_yy_hh_mm_tt", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, intdt)) Then
-                                file_DateTime = intdt
-                                TranslationEndDateTime = intdt.ToString()
+                            If (DateTime.TryParseExact(strCaptureDate, "MM_dd_yy_hh_mm_tt", System.Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtCaptureDate)) Then
+                                file_DateTime = dtCaptureDate
+                                TranslationEndDateTime = dtCaptureDate.ToString()
                             End If
                         End If
                     End If
@@ -258,7 +258,7 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
         ' change order here; the Index sort below puts them back in file order.
         SampleDataArray.Sort(Function(x, y) x.MeasName.CompareTo(y.MeasName))
         Dim direction As String
-        Dim ptr1 As Integer
+        Dim groupSeen As Integer
         For Each meas_with_index_ptr In SampleDataArray
             prev_nomname = meas_with_index_ptr.MeasName
             If (prev_actname = "") Then
@@ -269,17 +269,17 @@ Private Function dgTranslate(ByRef SampleArray() As Dcs_DataPullSession_ChildInf
             ' example, rows P1 X=1, P1 Y=2 and P1 Z=3 all get (1,2,3). A component missing from a
             ' group stays 0 because of the reset below.
             If (prev_nomname <> prev_actname) Then
-                ptr1 = -1
+                groupSeen = -1
                 For Each meas_with_index_ptr1 In SampleDataArray
                     If (meas_with_index_ptr1.MeasName = prev_actname) Then
 
 
-                        ptr1 = 1
+                        groupSeen = 1
                         meas_with_index_ptr1.xnom = xnom
                         meas_with_index_ptr1.ynom = ynom
                         meas_with_index_ptr1.znom = znom
                     End If
-                    If (meas_with_index_ptr1.MeasName <> prev_actname) And (ptr1 = 1) Then
+                    If (meas_with_index_ptr1.MeasName <> prev_actname) And (groupSeen = 1) Then
                         Exit For
                     End If
 
