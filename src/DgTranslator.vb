@@ -480,10 +480,7 @@ Private Function Convert2Dbl(ByVal str As String, ByVal defval As Double) As Dou
     Else
         'then try to convert
         Try
-            Dim dblvar As Double
-
-            dblvar = CDbl(str)
-            retval = dblvar
+            retval = CDbl(str)
         Catch ex As Exception
             retval = defval
         End Try
